@@ -178,6 +178,44 @@ Public Class SEExport
     End Sub
 
     ''' <summary>
+    ''' Writes strDatei with the extension typ, pdf where typ is empty. pdf gets the options as the
+    ''' draft's PDF settings, jpg, tif and bmp go through the sheet window, anything else is a copy
+    ''' that Solid Edge writes by the extension.
+    ''' </summary>
+    Private Sub Schreibe()
+        If strTyp = "" Then
+            strTyp = "pdf"
+        End If
+
+        strAusgabe = strDatei & "." & strTyp
+
+        Try
+            Select Case LCase(strTyp)
+                Case "pdf"
+                    objApp.SetGlobalParameter(seApplicationGlobalDraftSaveAsPDFSheetOptions, iSheet)
+                    objApp.SetGlobalParameter(seApplicationGlobalDraftSaveAsPDFUseIndividualSheetSizes, bIndividual)
+                    objApp.SetGlobalParameter(seApplicationGlobalDraftSaveAsPDFSaveAllColorsBlack, bBlack)
+                    objApp.SetGlobalParameter(seApplicationGlobalDraftSaveAsPDFTransparentDVBackgrounds, bTrans)
+                    objApp.SetGlobalParameter(seApplicationGlobalDraftSaveAsPDFPrintQualityDPI, ires)
+                    objDftDoc.SaveCopyAs(strAusgabe)
+                Case "jpg", "tif", "bmp"
+                    objApp.ActiveWindow.SaveAsImage(strAusgabe, iwidth * ires, iheight * ires, ires, 24, iqual, False)
+                Case Else
+                    objDftDoc.SaveCopyAs(strAusgabe)
+            End Select
+        Catch ex As Exception
+            MessageBox.Show("Fehler - Datei kann NICHT gespeichert werden!" & vbCrLf & vbCrLf & strAusgabe & vbCrLf & vbCrLf & ex.Message,
+                            Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End
+        End Try
+
+        If bMessage Then
+            MessageBox.Show("Datei gespeichert unter:" & vbCrLf & vbCrLf & strAusgabe, Application.ProductName,
+                            MessageBoxButtons.OK, MessageBoxIcon.Information)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Replaces %{Name} with the value of every property in every property set. Any "%{" left
     ''' afterwards ends the program and names the first unresolved entry.
     ''' </summary>
