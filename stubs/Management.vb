@@ -86,7 +86,7 @@ Namespace System.Management
 
             For Each strZeile As String In File.ReadAllLines("/proc/cpuinfo")
                 If strZeile.Trim = "" Then Exit For
-                objFeld(Trim(Split(strZeile, ":")(0))) = Trim(Mid(strZeile, InStr(strZeile, ":") + 1))
+                objFeld(Split(strZeile, ":")(0).Trim) = Mid(strZeile, InStr(strZeile, ":") + 1).Trim
             Next
 
             For Each strFlag As String In Split(objFeld("flags"))
