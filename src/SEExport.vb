@@ -199,7 +199,7 @@ Public Class SEExport
                     objApp.SetGlobalParameter(seApplicationGlobalDraftSaveAsPDFPrintQualityDPI, ires)
                     objDftDoc.SaveCopyAs(strAusgabe)
                 Case "jpg", "tif", "bmp"
-                    objApp.ActiveWindow.SaveAsImage(strAusgabe, iwidth * ires, iheight * ires, ires, 24, iqual, False)
+                    objApp.ActiveWindow.SaveAsImage(strAusgabe, iwidth * ires, iheight * ires, ires, 24, iqual, False)    '24 Bit Farbtiefe
                 Case Else
                     objDftDoc.SaveCopyAs(strAusgabe)
             End Select
