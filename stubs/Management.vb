@@ -83,6 +83,7 @@ Namespace System.Management
             Dim lEDX As ULong = 0
             Dim lFamilie As ULong
             Dim lModell As ULong
+            Dim lBasis As ULong
 
             For Each strZeile As String In File.ReadAllLines("/proc/cpuinfo")
                 If strZeile.Trim = "" Then Exit For
@@ -90,13 +91,16 @@ Namespace System.Management
             Next
 
             For Each strFlag As String In Split(objFeld("flags"))
-                If Array.IndexOf(strBits, strFlag) >= 0 Then lEDX = lEDX Or (1UL << Array.IndexOf(strBits, strFlag))
+                Dim iBit As Integer = Array.IndexOf(strBits, strFlag)
+                If iBit >= 0 Then lEDX = lEDX Or (1UL << iBit)
             Next
 
+            ' Family and model above 15 go into the extended fields.
             lFamilie = CULng(objFeld("cpu family"))
             lModell = CULng(objFeld("model"))
-            Return (lEDX << 32 Or Math.Min(lFamilie, 15UL) << 8 Or (lModell And 15UL) << 4 Or (lModell >> 4) << 16 Or
-                    (lFamilie - Math.Min(lFamilie, 15UL)) << 20 Or CULng(objFeld("stepping"))).ToString("X16")
+            lBasis = Math.Min(lFamilie, 15UL)
+            Return (lEDX << 32 Or (lFamilie - lBasis) << 20 Or (lModell >> 4) << 16 Or lBasis << 8 Or (lModell And 15UL) << 4 Or
+                    CULng(objFeld("stepping"))).ToString("X16")
         End Function
     End Class
 End Namespace

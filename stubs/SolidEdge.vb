@@ -78,28 +78,25 @@ Namespace SolidEdgeStub
         End Sub
     End Class
 
-    Public Class PropertySets
-        Friend ReadOnly Liste As New List(Of PropertySet)
+    ' Solid Edge's collections count from 1.
+    Public Class Sammlung(Of T)
+        Friend ReadOnly Liste As New List(Of T)
         Public ReadOnly Property Count As Integer
             Get
                 Return Liste.Count
             End Get
         End Property
-        Public Function Item(Index As Integer) As PropertySet
+        Public Function Item(Index As Integer) As T
             Return Liste(Index - 1)
         End Function
     End Class
 
+    Public Class PropertySets
+        Inherits Sammlung(Of PropertySet)
+    End Class
+
     Public Class PropertySet
-        Friend ReadOnly Liste As New List(Of [Property])
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Liste.Count
-            End Get
-        End Property
-        Public Function Item(Index As Integer) As [Property]
-            Return Liste(Index - 1)
-        End Function
+        Inherits Sammlung(Of [Property])
     End Class
 
     Public Class [Property]
