@@ -129,10 +129,8 @@ Public Class SEExport
         Else
             ' German and English placeholders are both accepted. The path is replaced before
             ' TauscheFelder, so the property pass never sees these placeholders.
-            strInput = "%{Dateipfad}"
-            sFolder = Replace(sFolder, strInput, objDftDoc.Path)
-            strInput = "%{folderpath}"
-            sFolder = Replace(sFolder, strInput, objDftDoc.Path)
+            sFolder = Replace(sFolder, "%{Dateipfad}", objDftDoc.Path)
+            sFolder = Replace(sFolder, "%{folderpath}", objDftDoc.Path)
 
             sFolder = TauscheFelder(sFolder)
         End If
